@@ -9,7 +9,7 @@ Partial Public Class ProcesosAvant2
     ''' Crea una póliza parcial a partir de los datos mínimos obtenidos de "Code". En esta póliza posteriormente
     ''' se adjuntarán más datos, si están disponibles.
     ''' </summary>
-    Private Shared Function CrearPolizaParcial(ByVal bd As bdGestionSeltefen.gestionseltefenEntities, ByVal Datos As bdGestionSeltefen.CodeoscopicV5, ByVal idTipoDocumento As Integer) As bdGestionSeltefen.polizassg
+    Public Shared Function CrearPolizaParcial(ByVal bd As bdGestionSeltefen.gestionseltefenEntities, ByVal Datos As bdGestionSeltefen.CodeoscopicV5, ByVal idTipoDocumento As Integer) As bdGestionSeltefen.polizassg
 
         Try
             bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.Proceso, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)

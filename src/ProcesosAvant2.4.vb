@@ -505,7 +505,7 @@ Partial Public Class ProcesosAvant2
                 If Not TipoPoliza.DatosRiesgos Is Nothing Then
                     Dim riesgos() = TipoPoliza.DatosRiesgos
                     For Each riesgo In riesgos
-                        Poliza.BienesAsegurados &= TipoPoliza.DatosRiesgos.First.DescripcionRiesgo & ". "
+                        Poliza.BienesAsegurados &= riesgo.DescripcionRiesgo & ". "
                     Next
                     Poliza.BienesAsegurados = Poliza.BienesAsegurados.Acortar(300).Trim
                 End If

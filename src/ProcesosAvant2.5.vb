@@ -112,10 +112,10 @@ Partial Public Class ProcesosAvant2
             Else
                 Dim sDireccionOrigen As String = BuscarSiExisteDireccionEnBD(bd, entidad, person.postalAddress)
                 If Not String.IsNullOrWhiteSpace(sDireccionOrigen) Then
-                    ' Only the newest stored address with that exact text (highest idDireccion) is
+                    ' The stored address whose idDireccion BuscarSiExisteDireccionEnBD returned is
                     ' compared. The match ignores case and all spaces and uses only type, name and
                     ' number, so "Calle Mayor , 5" matches "CALLE MAYOR,5".
-                    dirPostal = entidad.direcciones.Where(Function(x) x.Direccion = sDireccionOrigen).OrderByDescending(Function(x) x.idDireccion).FirstOrDefault()
+                    dirPostal = entidad.direcciones.Where(Function(x) CStr(x.idDireccion) = sDireccionOrigen).OrderByDescending(Function(x) x.idDireccion).FirstOrDefault()
                     '* = como tenemos que cojer la última dirección, es la única que compararemos.
                     If dirPostal.Direccion.ToUpper().Trim().Replace(" ", "") = (person.postalAddress.streetType & " " & person.postalAddress.streetName & ", " & person.postalAddress.number).ToUpper().Trim().Replace(" ", "") Then
                         '* Hay que guardarla porque posiblemente le vengan otros datos y necesitamos mantenerla actualizada.
