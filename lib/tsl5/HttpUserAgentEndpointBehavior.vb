@@ -1,4 +1,5 @@
 Imports System.ServiceModel
+Imports System.Text
 Imports System.ServiceModel.Channels
 Imports System.ServiceModel.Description
 Imports System.ServiceModel.Dispatcher
@@ -9,8 +10,9 @@ Public Class HttpUserAgentEndpointBehavior
 
     Private ReadOnly userAgent As String
 
+    ''' <summary>La cabecera solo admite ASCII: "Gestión" se envía como "Gestion".</summary>
     Public Sub New(userAgent As String)
-        Me.userAgent = userAgent
+        Me.userAgent = New String(userAgent.Normalize(NormalizationForm.FormD).Where(Function(c) AscW(c) < 128).ToArray())
     End Sub
 
     Public Sub ApplyClientBehavior(endpoint As ServiceEndpoint, clientRuntime As ClientRuntime) Implements IEndpointBehavior.ApplyClientBehavior
