@@ -76,9 +76,13 @@ End Class
 ''' <summary>Los datos de muestra del sustituto (stubs/Avant2/datos).</summary>
 Public Module Muestras
 
+    ''' <summary>Una muestra; con otro id pasa a estar emitida en 2025, fuera de las fechas de las demás pruebas.</summary>
     Public Function Presupuesto(id As Integer, Optional nuevoId As Integer = 0, Optional poliza As String = Nothing) As QuotationSummary
         Dim q As QuotationSummary = tsl5.Utilidades.Deserializa(File.ReadAllBytes(Path.Combine(AppContext.BaseDirectory, "muestras", $"{id}.xml")), GetType(QuotationSummary))
-        If nuevoId > 0 Then q.quotationId = nuevoId
+        If nuevoId > 0 Then
+            q.quotationId = nuevoId
+            q.issueDate = #1/15/2025#
+        End If
         If poliza IsNot Nothing Then q.issuances(0).policyNumber = poliza
         Return q
     End Function
