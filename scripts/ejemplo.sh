@@ -13,7 +13,7 @@ export SLACK_WEBHOOK_URL="http://127.0.0.1:5080/slack"
 export SELTEFEN_LOGS="$PWD/logs"
 dotnet build stubs/Avant2/Avant2.vbproj -v q -nologo
 dotnet build examples/ImportarPolizas/ImportarPolizas.vbproj -v q -nologo
-dotnet stubs/Avant2/bin/Debug/net10.0/Avant2.dll --urls http://127.0.0.1:5080 --Avant2:Carpeta="$PWD/stubs/Avant2/datos" &
+dotnet stubs/Avant2/bin/Debug/net10.0/Avant2.dll --urls http://127.0.0.1:5080 --Avant2:Carpeta="$PWD/stubs/Avant2/datos" --Logging:LogLevel:Default=Warning &
 SUSTITUTO=$!
 trap 'kill $SUSTITUTO' EXIT
 for _ in $(seq 30); do curl -s -o /dev/null http://127.0.0.1:5080/ && break; sleep 1; done
