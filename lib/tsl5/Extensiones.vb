@@ -20,10 +20,6 @@ Namespace Extensiones
 
     End Module
 
-End Namespace
-
-Namespace Extensiones
-
     Public Module ServiceModelExtensions
 
         ''' <summary>Los comportamientos del punto de conexión (en .NET se llaman EndpointBehaviors).</summary>
