@@ -487,10 +487,7 @@ Partial Public Class ProcesosAvant2
                             If dir IsNot Nothing Then
                                 Poliza.BienesAsegurados = ComponerDireccionConPoblacionDesdeXElementAddress(dir).Acortar(300).Trim
                             End If
-                            ' This runs once per entry in DatosRiesgos and appends the same
-                            ' riskSummary each time. Example: two risks add the summary twice
-                            ' before the shortening below.
-                            Poliza.Garantias &= Datos.DatosPoliza.riskSummary.Acortar(300).Trim
+                            Poliza.Garantias = Datos.DatosPoliza.riskSummary.Acortar(300).Trim
                         Else
                             Debug.WriteLine("no hay x3")
                         End If

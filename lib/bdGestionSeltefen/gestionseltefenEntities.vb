@@ -54,7 +54,7 @@ Public Class gestionseltefenEntities
     ''' </summary>
     Public Function ObTieneMunicipio(codigoPostal As String, poblacion As String) As String
         Dim provincia As String = Left(codigoPostal, 2)
-        Return municipios.Where(Function(m) m.Codigo.StartsWith(provincia) AndAlso m.Nombre = poblacion).Select(Function(m) m.Codigo).FirstOrDefault()
+        Return municipios.FirstOrDefault(Function(m) m.Codigo.StartsWith(provincia) AndAlso m.Nombre = poblacion)?.Codigo
     End Function
 
 End Class

@@ -24,6 +24,9 @@ Public Class PruebasBaseDeDatos
             Assert.Equal(bd.enumeraciones.Single(Function(x) x.Codigo = "SEXO.MUJER").idEnumeracion, entidad.idSexo)
             Assert.Equal("CALLE MAYOR, 5, PISO 2, PUERTA B", direccion.Direccion)
             Assert.Equal("28079", direccion.CodigoMunicipio)
+            Dim otraVez = ProcesosAvant2.ProcesarDireccionPostal(bd, ProcesosAvant2.ProcesarEntidad(bd, bd.entidades.Single(Function(x) x.CIF = "00000010A"), persona), "tomador", persona, Nothing, "10", "P-10")
+            Assert.Equal(direccion.idDireccion, otraVez.idDireccion)
+            Assert.Single(entidad.direcciones)
         End Using
         Using bd As New gestionseltefenEntities
             Dim entidad = bd.entidades.Single(Function(x) x.CIF = "00000010A")

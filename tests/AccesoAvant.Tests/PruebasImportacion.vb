@@ -74,6 +74,7 @@ Public Class PruebasImportacion
     Sub ImportaUnaPolizaDeHogarConLaDireccionDelRiesgo()
         Dim poliza = Importar(Presupuesto(1002, 4002, "HG-4002"), Eiac(1002))
         Assert.Equal("PASEO DE LA CASTELLANA, 200, PISO 7, PUERTA A, 28046 MADRID", poliza.BienesAsegurados)
+        Assert.Equal("Vivienda habitual, 90 m2", poliza.Garantias)
         Assert.Equal("0051", poliza.companias.Codigo)
         Assert.Equal("3", poliza.ramos.Codigo)
         Assert.Equal("B12345674", poliza.entidadespolizas.Single(Function(e) e.EsTomador).entidades.CIF)
