@@ -50,7 +50,8 @@ Public Class gestionseltefenEntities
 
     ''' <summary>
     ''' Código del municipio con ese nombre en la provincia del código postal (sus dos primeras cifras), o
-    ''' Nothing.
+    ''' Nothing. Lee la fila entera para que el contexto la siga y rellene direcciones.municipios en las
+    ''' direcciones que se añadan después con ese código.
     ''' </summary>
     Public Function ObTieneMunicipio(codigoPostal As String, poblacion As String) As String
         Dim provincia As String = Left(codigoPostal, 2)
