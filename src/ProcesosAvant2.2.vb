@@ -31,6 +31,8 @@ Partial Public Class ProcesosAvant2
             Dim ex2 As Exception = ex
             info = ex2.Message
             bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.Error_Excepcion, "Excepción al llamar al método `cliente.getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", True, ex2)
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If resultado IsNot Nothing Then
             bdGestionSeltefen.Utilidades.AñadeLogNombreConFicheroTexto("Avant2", Enumeraciones.TipoLog.Info_Desarrollador, "Fichero obtenido desde el método API `getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "getPolicyDocumentResult-" & policyNumber.Trim() & ".xml", SerializarObjeto(resultado), False, "", False, Nothing)

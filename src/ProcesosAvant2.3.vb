@@ -75,10 +75,11 @@ Partial Public Class ProcesosAvant2
 
             Dim SeHaAsignadoAgentePorPredeterminado As Boolean = False
 
-            ' The fallback agent is looked up, an alert is sent, and the flag makes sure a
-            ' second notification email is queued at the end.
+            ' The fallback agent is looked up and set on the policy, an alert is sent, and the
+            ' flag makes sure a second notification email is queued at the end.
             If Agente Is Nothing Then
                 Agente = (From a In bd.agentes Where a.Codigo = "3").FirstOrDefault
+                PolizaNueva.agentes = Agente
 
                 tsl5.Utilidades.EnviarNotificacionSlack(
                     $"Avant2. AVISO: importación al agente 3.{vbCrLf}No se pudo obtener información del usuario que realizó el alta. Se ha incorporado al agente 3.{vbCrLf}Nº de póliza: `{PolizaNueva.NumeroPoliza}`", "", "#seltefen", "CrearPolizaParcial")

@@ -113,11 +113,11 @@ Partial Public Class ProcesosAvant2
                 Dim sDireccionOrigen As String = BuscarSiExisteDireccionEnBD(bd, entidad, person.postalAddress)
                 If Not String.IsNullOrWhiteSpace(sDireccionOrigen) Then
                     ' The stored address whose idDireccion BuscarSiExisteDireccionEnBD returned is
-                    ' compared. The match ignores case and all spaces and uses only type, name and
-                    ' number, so "Calle Mayor , 5" matches "CALLE MAYOR,5".
+                    ' compared with the text ComponerDireccionSinPoblacion builds. The match ignores
+                    ' case and all spaces, so "Calle Mayor , 5, piso 2" matches "CALLE MAYOR,5,PISO 2".
                     dirPostal = entidad.direcciones.Where(Function(x) CStr(x.idDireccion) = sDireccionOrigen).OrderByDescending(Function(x) x.idDireccion).FirstOrDefault()
                     '* = como tenemos que cojer la última dirección, es la única que compararemos.
-                    If dirPostal.Direccion.ToUpper().Trim().Replace(" ", "") = (person.postalAddress.streetType & " " & person.postalAddress.streetName & ", " & person.postalAddress.number).ToUpper().Trim().Replace(" ", "") Then
+                    If dirPostal.Direccion.ToUpper().Trim().Replace(" ", "") = ComponerDireccionSinPoblacion(person.postalAddress).Replace(" ", "") Then
                         '* Hay que guardarla porque posiblemente le vengan otros datos y necesitamos mantenerla actualizada.
                         dirPostal.Direccion = ComponerDireccionSinPoblacion(person.postalAddress)
                         ' The matched address is rewritten with the full detail (block, floor,

@@ -182,7 +182,7 @@ Partial Public Class ProcesosAvant2
                 codigoCobro = "TCO.M"
             Case 3, 5
         End Select
-        id = bd.enumeraciones.FirstOrDefault(Function(x) x.Codigo = codigoCobro).idEnumeracion
+        id = bd.enumeraciones.FirstOrDefault(Function(x) x.Codigo = codigoCobro)?.idEnumeracion
         Return id
     End Function
 
@@ -227,7 +227,7 @@ Partial Public Class ProcesosAvant2
     Private Shared Function ObtenerTipoCobroEiac(ByVal bd As gestionseltefenEntities, ByVal periodo As String) As Integer?
         Dim id As Object = Nothing
         Dim codigoCobro As String = Nothing
-        ' The two-letter codes must match exactly, including case.
+        ' The two-letter codes must match exactly, including case; any other code gives Nothing.
         Select Case periodo
             Case "AN"
                 codigoCobro = "TCO.A"
@@ -242,7 +242,7 @@ Partial Public Class ProcesosAvant2
             Case "ME"
                 codigoCobro = "TCO.M"
         End Select
-        id = bd.enumeraciones.FirstOrDefault(Function(x) x.Codigo = codigoCobro).idEnumeracion
+        id = bd.enumeraciones.FirstOrDefault(Function(x) x.Codigo = codigoCobro)?.idEnumeracion
         Return id
     End Function
 

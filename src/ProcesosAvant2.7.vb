@@ -29,7 +29,7 @@ Partial Public Class ProcesosAvant2
         End If
 
         If poliza.companias.Codigo = "0021" Then
-            If poliza.ramos.Codigo <> "1-2" Then
+            If poliza.ramos.Codigo <> "1-2" AndAlso poliza.ramos.Codigo <> "1" Then
                 ttp = bd.enumeraciones.First(Function(x) x.Codigo = "TIPP.CIA").idEnumeracion
             ElseIf poliza.ramos.Codigo = "1-2" Or poliza.ramos.Codigo = "1" Then
                 '20/10/2021. Se añade también el ramo "1"

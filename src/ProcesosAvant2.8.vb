@@ -26,9 +26,13 @@ Partial Public Class ProcesosAvant2
     End Function
     Public Shared Sub NotificarProblemaSeltefenSegunRamo(ByVal sAsunto As String, ByVal sCuerpo As String, ByVal poliza As bdGestionSeltefen.polizassg)
         Dim bd = bdGestionSeltefen.gestionseltefenEntities.NuevoContextoCE("POLIZASSG|ENTIDADES", False, Nothing, True, Nothing), EMAIL_EMISOR As String = "emisor@correduria.example"
-        ' First throws if no "DEFECTO" account exists.
-        Dim cuenta As bdGestionSeltefen.cuentascorreo = (From x In bd.cuentascorreo Where x.Codigo = "DEFECTO").First
-        bdGestionSeltefen.correos.GeneraRegistroCorreo(bd, sAsunto, sCuerpo, cuenta, EMAIL_EMISOR, "soporte@proveedor.example", "", Nothing, False, "")
+        Try
+            ' First throws if no "DEFECTO" account exists.
+            Dim cuenta As bdGestionSeltefen.cuentascorreo = (From x In bd.cuentascorreo Where x.Codigo = "DEFECTO").First
+            bdGestionSeltefen.correos.GeneraRegistroCorreo(bd, sAsunto, sCuerpo, cuenta, EMAIL_EMISOR, "soporte@proveedor.example", "", Nothing, False, "")
+        Finally
+            bd.Dispose()
+        End Try
     End Sub
 
     Structure Documento

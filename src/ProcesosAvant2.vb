@@ -55,6 +55,8 @@ Partial Public Class ProcesosAvant2
         Catch ex As Exception
             info = ex.Message
             Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.", "", False, "", True, ex)
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`."
@@ -73,7 +75,7 @@ Partial Public Class ProcesosAvant2
                 End If
             End If
             If exito Then
-                listaPresupuestosAvant = listaResultados.quotation.ToList()
+                listaPresupuestosAvant = If(listaResultados.quotation, Array.Empty(Of QuotationSummary)).ToList()
                 Debug.WriteLine(listaPresupuestosAvant.Count)
                 lista = listaPresupuestosAvant
             End If
@@ -124,6 +126,8 @@ Partial Public Class ProcesosAvant2
             info = ex.Message
             Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.", "", False, "", True, ex)
             Throw ex
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`."
@@ -140,9 +144,9 @@ Partial Public Class ProcesosAvant2
                 End If
             End If
             If exito Then
-                listaPresupuestosAvant = listaResultados.quotation.ToList()
+                listaPresupuestosAvant = If(listaResultados.quotation, Array.Empty(Of QuotationSummary)).ToList()
                 Debug.WriteLine(listaPresupuestosAvant.Count)
-                presupuesto = listaPresupuestosAvant.First()
+                presupuesto = listaPresupuestosAvant.FirstOrDefault()
             End If
         End If
 
@@ -188,6 +192,8 @@ Partial Public Class ProcesosAvant2
             info = ex.Message
             Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.", "", False, "", True, ex)
             Throw ex
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`."
@@ -204,9 +210,9 @@ Partial Public Class ProcesosAvant2
                 End If
             End If
             If exito Then
-                listaPresupuestosAvant = listaResultados.quotation.ToList()
+                listaPresupuestosAvant = If(listaResultados.quotation, Array.Empty(Of QuotationSummary)).ToList()
                 Debug.WriteLine(listaPresupuestosAvant.Count)
-                presupuesto = listaPresupuestosAvant.First()
+                presupuesto = listaPresupuestosAvant.FirstOrDefault()
             End If
         End If
 
@@ -238,6 +244,8 @@ Partial Public Class ProcesosAvant2
         Catch ex As Exception
             info = ex.Message
             Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizasPorFecha()`.", "", False, "", True, ex)
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             If respuesta.Item.GetType Is GetType(System.Byte()) Then
@@ -287,6 +295,8 @@ Partial Public Class ProcesosAvant2
         Catch ex As Exception
             info = ex.Message
             Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.", "", False, "", True, ex)
+        Finally
+            If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`."

@@ -30,9 +30,10 @@ Public Class PruebasBaseDeDatos
         End Using
         Using bd As New gestionseltefenEntities
             Dim entidad = bd.entidades.Single(Function(x) x.CIF = "00000010A")
+            entidad.idDireccion = Nothing
             Dim direccion = ProcesosAvant2.ProcesarDireccionPostal(bd, entidad, "tomador", persona, Nothing, "11", "P-11")
             Assert.Equal(1, entidad.direcciones.Count)
-            Assert.Equal(entidad.idDireccion, direccion.idDireccion)
+            Assert.Equal(direccion.idDireccion, entidad.direcciones1?.idDireccion)
         End Using
     End Sub
 
@@ -75,6 +76,7 @@ Public Class PruebasBaseDeDatos
             Assert.Equal("9999", ProcesosAvant2.ObtenerRamo(bd, "Patinetes").Codigo)
             Assert.Equal(bd.enumeraciones.Single(Function(x) x.Codigo = "TCO.A").idEnumeracion, ProcesosAvant2.ObtenerTipoCobro(bd, 1))
             Assert.Equal(bd.enumeraciones.Single(Function(x) x.Codigo = "TCO.U").idEnumeracion, ProcesosAvant2.ObtenerTipoCobro(bd, 7))
+            Assert.Null(ProcesosAvant2.ObtenerTipoCobro(bd, 3))
         End Using
     End Sub
 

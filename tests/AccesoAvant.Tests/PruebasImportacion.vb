@@ -98,6 +98,12 @@ Public Class PruebasImportacion
         Dim avisos = bd.correos.Where(Function(c) c.Asunto = "Avant2: Ha llegado un IBAN que no es válido.").Select(Function(c) c.Cuerpo).ToList()
         Assert.Contains(avisos, Function(c) c.Contains("AU-4005"))
         Assert.DoesNotContain(avisos, Function(c) c.Contains("AU-4004"))
+        Dim allianz = Presupuesto(1001, 4009, "AU-4009")
+        allianz.issuedCompanyName = "Allianz"
+        Cambiar(eiac, "Iban", "ES2931870812811095010623")
+        Dim cobroCorreduria = Importar(allianz, eiac)
+        Assert.Equal(Tipo("TIPP.CO"), cobroCorreduria.idTipoPago)
+        Assert.Equal("", cobroCorreduria.IBAN)
     End Sub
 
     <Fact>
