@@ -4,7 +4,7 @@ Imports tsl5
 Partial Public Class ProcesosAvant2
 
     Public Shared Function SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza(ByVal policyNumber As String, Optional ByRef info As String = "", Optional ByRef exito As Boolean = False) As Queue(Of Documento)
-        bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.Info_Local, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", False, Nothing)
+        bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.DEBUG, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", False, Nothing)
         Dim listaDocumentos As New Queue(Of Documento)
         ' Reset because a ByRef argument may arrive holding True from the caller.
         exito = False
@@ -20,7 +20,7 @@ Partial Public Class ProcesosAvant2
         ' The key is masked only while the request is serialized for the log and put back before
         ' the call, so the log never holds it but the service still gets the real key.
         parametros.authentication.key = "********"
-        bdGestionSeltefen.Utilidades.AñadeLogNombreConFicheroTexto("Avant2", Enumeraciones.TipoLog.Info_Desarrollador, "Fichero generado para enviar al método API `getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "getPolicyDocumentRequest-" & policyNumber.Trim() & ".xml", SerializarObjeto(parametros), False, "", False, Nothing)
+        bdGestionSeltefen.Utilidades.AñadeLogNombreConFicheroTexto("Avant2", Enumeraciones.TipoLog.DEBUG, "Fichero generado para enviar al método API `getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "getPolicyDocumentRequest-" & policyNumber.Trim() & ".xml", SerializarObjeto(parametros), False, "", False, Nothing)
         parametros.authentication.key = contraseña
         Dim resultado As getPolicyDocumentResponse = Nothing
         Try
@@ -30,12 +30,12 @@ Partial Public Class ProcesosAvant2
             ' message in info.
             Dim ex2 As Exception = ex
             info = ex2.Message
-            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.Error_Excepcion, "Excepción al llamar al método `cliente.getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", True, ex2)
+            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", True, ex2)
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If resultado IsNot Nothing Then
-            bdGestionSeltefen.Utilidades.AñadeLogNombreConFicheroTexto("Avant2", Enumeraciones.TipoLog.Info_Desarrollador, "Fichero obtenido desde el método API `getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "getPolicyDocumentResult-" & policyNumber.Trim() & ".xml", SerializarObjeto(resultado), False, "", False, Nothing)
+            bdGestionSeltefen.Utilidades.AñadeLogNombreConFicheroTexto("Avant2", Enumeraciones.TipoLog.DEBUG, "Fichero obtenido desde el método API `getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "getPolicyDocumentResult-" & policyNumber.Trim() & ".xml", SerializarObjeto(resultado), False, "", False, Nothing)
             ' The response Item is either a String with the service's error text or an
             ' IssuedProductsList; the String case ends with exito False and that text in info.
             If resultado.Item.GetType() Is GetType(String) Then
@@ -67,7 +67,7 @@ Partial Public Class ProcesosAvant2
                 End If
             End If
         End If
-        bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.Info_Local, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", False, Nothing)
+        bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.DEBUG, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", False, Nothing)
         Return listaDocumentos
     End Function
 

@@ -12,7 +12,7 @@ Partial Public Class ProcesosAvant2
     Public Shared Function CrearPolizaParcial(ByVal bd As bdGestionSeltefen.gestionseltefenEntities, ByVal Datos As bdGestionSeltefen.CodeoscopicV5, ByVal idTipoDocumento As Integer) As bdGestionSeltefen.polizassg
 
         Try
-            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.Proceso, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)
+            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.INFORMACION_BUENA, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)
 
             Dim PolizaNueva As New bdGestionSeltefen.polizassg With {
                 .idDuracion = bd.enumeraciones.First(Function(x) x.Codigo = "DUR.A").idEnumeracion,
@@ -184,7 +184,7 @@ Partial Public Class ProcesosAvant2
             Try
                 ListaDocumentos = SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza(PolizaNueva.NumeroPoliza, respuestaAPI, respuestaAPIok)
             Catch ex As Exception
-                bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.Excepcion,
+                bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.EXCEPCION,
                 "Excepción al llamar al método `SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()` en `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", True, ex)
                 Throw New Exception(ex.Message, ex)
             End Try
@@ -216,7 +216,7 @@ Partial Public Class ProcesosAvant2
                     NuevoDocumento.documentosasolicitar = bd.documentosasolicitar.Where(Function(a) a.idRamo = IdRamoPoliza And a.idTipo = idTipoDocumento).FirstOrDefault
                     PolizaNueva.documentospolizassg.Add(NuevoDocumento)
                 Catch ex As Exception
-                    bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.Excepcion,
+                    bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.EXCEPCION,
                     "Excepción al intentar iterar la lista de documentos de la póliza en `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "Es posible que no exista ningún documento.", False, "", True, ex)
                 End Try
             Next
@@ -235,7 +235,7 @@ Partial Public Class ProcesosAvant2
                 bdGestionSeltefen.Utilidades.GenerarRegistroCorreoAvant2Agente3(bd, PolizaNueva, CStr(Datos.DatosPoliza.quotationId), CodigoSubagente)
             End If
 
-            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.Proceso, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)
+            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.INFORMACION_BUENA, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)
 
             Return PolizaNueva
         Catch ex As Exception

@@ -18,7 +18,7 @@ Partial Public Class ProcesosAvant2
 
 
     Public Shared Function SolicitarBusquedaPresupuestosPorFecha(fechaDesde As DateTime, Optional fechaHasta As DateTime = Nothing, Optional busquedaExtendida As Boolean = False, Optional estadoEmitidas As Boolean = True, Optional ByRef info As String = "", Optional ByRef exito As Boolean = False) As List(Of bdGestionSeltefen.RSAvant2.QuotationSummary)
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.")
         Dim lista As List(Of bdGestionSeltefen.RSAvant2.QuotationSummary) = Nothing
         Dim quotationstateId As String = "0"
 
@@ -48,19 +48,19 @@ Partial Public Class ProcesosAvant2
         Dim mensaje As String = "Fichero generado para enviar al método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`."
         Dim autenticacion As Authentication = req.authentication
         req.authentication = Nothing
-        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", tsl5.Enumeraciones.TipoLog.Depuracion, mensaje, "searchQuotationsRequest.xml", SerializarObjeto(req))
+        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", tsl5.Enumeraciones.TipoLog.DEBUG, mensaje, "searchQuotationsRequest.xml", SerializarObjeto(req))
         req.authentication = autenticacion
         Try
             respuesta = cliente.searchQuotations(req)
         Catch ex As Exception
             info = ex.Message
-            Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.", "", False, "", True, ex)
+            Utilidades.AñadeLogNombre("Avant2", TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.", "", False, "", True, ex)
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`."
-            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", tsl5.Enumeraciones.TipoLog.Depuracion, mensaje, "searchQuotationsResult.xml", SerializarObjeto(respuesta))
+            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", tsl5.Enumeraciones.TipoLog.DEBUG, mensaje, "searchQuotationsResult.xml", SerializarObjeto(respuesta))
             If respuesta.code = "SUCCESS" AndAlso respuesta.Item.GetType Is GetType(RSAvant2.QuotationSearchResultsList) Then
                 listaResultados = respuesta.Item
                 info = respuesta.code
@@ -81,13 +81,13 @@ Partial Public Class ProcesosAvant2
             End If
         End If
 
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`.")
 
         Return lista
     End Function
 
     Public Shared Function SolicitarBusquedaPresupuestoUnicoPorQuotationID(quotationID As Integer, fechaEmision As DateTime, Optional busquedaExtendida As Boolean = True, Optional ByRef info As String = "", Optional ByRef exito As Boolean = False, Optional estadoEmitidas As Boolean = True) As bdGestionSeltefen.RSAvant2.QuotationSummary
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.")
         Dim presupuesto As bdGestionSeltefen.RSAvant2.QuotationSummary = Nothing
         Dim quotationstateId As String = "0"
         busquedaExtendida = True
@@ -118,20 +118,20 @@ Partial Public Class ProcesosAvant2
         Dim mensaje As String = "Fichero generado para enviar al método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`."
         Dim autenticacion As Authentication = req.authentication
         req.authentication = Nothing
-        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"searchQuotationsRequest-Extended-{quotationID.ToString}.xml", SerializarObjeto(req))
+        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"searchQuotationsRequest-Extended-{quotationID.ToString}.xml", SerializarObjeto(req))
         req.authentication = autenticacion
         Try
             respuesta = cliente.searchQuotations(req)
         Catch ex As Exception
             info = ex.Message
-            Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.", "", False, "", True, ex)
+            Utilidades.AñadeLogNombre("Avant2", TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.", "", False, "", True, ex)
             Throw ex
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`."
-            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"searchQuotationsResult-Extended-{quotationID.ToString}.xml", SerializarObjeto(respuesta))
+            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"searchQuotationsResult-Extended-{quotationID.ToString}.xml", SerializarObjeto(respuesta))
             If respuesta.code = "SUCCESS" AndAlso respuesta.Item.GetType Is GetType(RSAvant2.QuotationSearchResultsList) Then
                 listaResultados = respuesta.Item
                 info = respuesta.code
@@ -150,12 +150,12 @@ Partial Public Class ProcesosAvant2
             End If
         End If
 
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorQuotationID()`.")
         Return presupuesto
     End Function
 
     Public Shared Function SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza(numeroPoliza As String, fechaDesde As DateTime, Optional busquedaExtendida As Boolean = True, Optional ByRef info As String = "", Optional ByRef exito As Boolean = False) As bdGestionSeltefen.RSAvant2.QuotationSummary
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.")
         Dim presupuesto As bdGestionSeltefen.RSAvant2.QuotationSummary = Nothing
         Dim quotationstateId As String = "1"
         busquedaExtendida = True
@@ -184,20 +184,20 @@ Partial Public Class ProcesosAvant2
         Dim mensaje As String = "Fichero generado para enviar al método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`."
         Dim autenticacion As Authentication = req.authentication
         req.authentication = Nothing
-        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"searchQuotationsRequest-Extended-{numeroPoliza.Trim}.xml", SerializarObjeto(req))
+        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"searchQuotationsRequest-Extended-{numeroPoliza.Trim}.xml", SerializarObjeto(req))
         req.authentication = autenticacion
         Try
             respuesta = cliente.searchQuotations(req)
         Catch ex As Exception
             info = ex.Message
-            Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.", "", False, "", True, ex)
+            Utilidades.AñadeLogNombre("Avant2", TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.", "", False, "", True, ex)
             Throw ex
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `searchQuotations` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestosPorFecha()`."
-            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"searchQuotationsResult-Extended-{numeroPoliza.Trim}.xml", SerializarObjeto(respuesta))
+            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"searchQuotationsResult-Extended-{numeroPoliza.Trim}.xml", SerializarObjeto(respuesta))
             If respuesta.code = "SUCCESS" AndAlso respuesta.Item.GetType Is GetType(RSAvant2.QuotationSearchResultsList) Then
                 listaResultados = respuesta.Item
                 info = respuesta.code
@@ -216,7 +216,7 @@ Partial Public Class ProcesosAvant2
             End If
         End If
 
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarBusquedaPresupuestoUnicoPorNumeroPoliza()`.")
         Return presupuesto
     End Function
 
@@ -243,7 +243,7 @@ Partial Public Class ProcesosAvant2
             respuesta = cliente.exportPoliciesData(req)
         Catch ex As Exception
             info = ex.Message
-            Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizasPorFecha()`.", "", False, "", True, ex)
+            Utilidades.AñadeLogNombre("Avant2", TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizasPorFecha()`.", "", False, "", True, ex)
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
@@ -267,7 +267,7 @@ Partial Public Class ProcesosAvant2
     End Function
 
     Public Shared Function SolicitarExportacionDatosPolizaPorID(id As Integer, Optional ByRef info As String = "", Optional ByRef exito As Boolean = False) As String
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Inicio método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.")
         Dim contenidoFichero As String = ""
 
         exito = False
@@ -288,19 +288,19 @@ Partial Public Class ProcesosAvant2
         Dim mensaje As String = "Fichero generado para enviar al método API `exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`."
         Dim autenticacion As Authentication = req.authentication
         req.authentication = Nothing
-        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"exportPoliciesDataRequest-{id.ToString}.xml", SerializarObjeto(req))
+        Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"exportPoliciesDataRequest-{id.ToString}.xml", SerializarObjeto(req))
         req.authentication = autenticacion
         Try
             respuesta = cliente.exportPoliciesData(req)
         Catch ex As Exception
             info = ex.Message
-            Utilidades.AñadeLogNombre("Avant2", TipoLog.Errores, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.", "", False, "", True, ex)
+            Utilidades.AñadeLogNombre("Avant2", TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.", "", False, "", True, ex)
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
         If respuesta IsNot Nothing Then
             mensaje = "Fichero obtenido desde el método API `exportPoliciesData` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`."
-            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.Depuracion, mensaje, $"exportPoliciesDataResult-{id.ToString}.xml", SerializarObjeto(respuesta))
+            Utilidades.AñadeLogNombreConFicheroTexto("Avant2", TipoLog.DEBUG, mensaje, $"exportPoliciesDataResult-{id.ToString}.xml", SerializarObjeto(respuesta))
             If respuesta.Item.GetType Is GetType(System.Byte()) Then
                 info = respuesta.code
                 contenidoFichero = ConvertirDesdeArrayBytesHastaCadenaUTF8(respuesta.Item)
@@ -316,7 +316,7 @@ Partial Public Class ProcesosAvant2
             End If
         End If
 
-        Utilidades.AñadeLogNombre("Avant2", TipoLog.Diagnostico, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.")
+        Utilidades.AñadeLogNombre("Avant2", TipoLog.DEBUG, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarExportacionDatosPolizaPorID()`.")
         Return contenidoFichero
     End Function
 
