@@ -28,9 +28,8 @@ Partial Public Class ProcesosAvant2
         Catch ex As Exception
             ' On failure resultado stays Nothing, so an empty queue is returned with the exception
             ' message in info.
-            Dim ex2 As Exception = ex
-            info = ex2.Message
-            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", True, ex2)
+            info = ex.Message
+            bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", Enumeraciones.TipoLog.EXCEPCION, "Excepción al llamar al método `cliente.getPolicyDocument` en `Servicio_Gestion_Seltefen.ProcesosAvant2.SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()`.", "", False, "", True, ex)
         Finally
             If cliente.State = ServiceModel.CommunicationState.Faulted Then cliente.Abort() Else cliente.Close()
         End Try
@@ -40,9 +39,9 @@ Partial Public Class ProcesosAvant2
             ' IssuedProductsList; the String case ends with exito False and that text in info.
             If resultado.Item.GetType() Is GetType(String) Then
                 exito = False
-                info = CStr(resultado.Item)
+                info = resultado.Item
             Else
-                Dim listaProductos As IssuedProductsList = CType(resultado.Item, IssuedProductsList)
+                Dim listaProductos As IssuedProductsList = resultado.Item
                 ' Only the first issued product's documents are read.
                 Dim producto As IssuedProduct = listaProductos.issuedProduct.First()
                 If producto.documents IsNot Nothing AndAlso producto.documents.Count > 0 AndAlso producto.documents.First().documentContent.GetType() Is GetType(Byte()) Then

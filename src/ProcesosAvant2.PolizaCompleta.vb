@@ -74,7 +74,6 @@ Partial Public Class ProcesosAvant2
             ' The number is stored upper-cased. Alert messages use NumPolizaOriginal as received.
             Poliza.NumeroPoliza = numPoliza.ToUpper
 
-            Dim tipopoliza_ As ProcesosEIAC_V5.tipo_poliza = Datos.DatosEIAC.Objetos.Items.First
             Dim agente As agentes = Nothing
             Dim subagente As subagentes = Nothing
             Dim usuario As String = ""
@@ -83,7 +82,7 @@ Partial Public Class ProcesosAvant2
             Dim cod_agente As String = ""
             ' The agent code is taken from the "agente" entry of OtrosDatos, compared
             ' case-insensitively. It stays empty if there is no such entry.
-            Dim otro As ProcesosEIAC_V5.n_tipo_otrodatoDato = tipopoliza_.OtrosDatos.FirstOrDefault(Function(x) x.IdDato.ToLower = "agente")
+            Dim otro As ProcesosEIAC_V5.n_tipo_otrodatoDato = TipoPoliza.OtrosDatos.FirstOrDefault(Function(x) x.IdDato.ToLower = "agente")
             If otro IsNot Nothing Then
                 cod_agente = otro.ValorSubdato
             End If
@@ -172,7 +171,7 @@ Partial Public Class ProcesosAvant2
             End If
             Poliza.BienesAsegurados = Datos.DatosPoliza.riskSummary  'Viene con todos los datos del risk.
             Poliza.idMultitarificador = Datos.DatosPolizaExtendidos.quotationId
-            Poliza.idTipoPago = ObtenerTipoPago(bd, Poliza, tipopoliza_)
+            Poliza.idTipoPago = ObtenerTipoPago(bd, Poliza, TipoPoliza)
 
             ' Any holder that is not a tipo_personafisica is converted to tipo_personajuridica.
             ' Any other type fails the conversion.
@@ -547,15 +546,15 @@ Partial Public Class ProcesosAvant2
             'Ahora que ya tiene id de póliza, conéctese con avant, que ya le tenemos, y coja los docs que quiera llevarse. 
             'los mete dentro de la póliza, por supuesto.
 
-            Dim CodigoClientes As String = ""
-            Dim HayCodigos As Boolean = False
+            Dim respuestaAPI As String = ""
+            Dim respuestaAPIok As Boolean = False
             Dim listadocs As Queue(Of Documento)
 
             ' The policy and its parties are already saved at this point. If fetching the
             ' documents fails, the import aborts and leaves them in the database without the XML
             ' file or any documents.
             Try
-                listadocs = SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza(numPoliza, CodigoClientes, HayCodigos)
+                listadocs = SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza(numPoliza, respuestaAPI, respuestaAPIok)
             Catch ex As Exception
                 bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.EXCEPCION, "Excepción al llamar al método `SolicitarDocumentosDeLaAseguradoraPorNumeroDePoliza()` en `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaCompleta()`.", "", False, "", True, ex)
                 Throw New Exception(ex.Message, ex)

@@ -68,7 +68,7 @@ Partial Public Class ProcesosAvant2
             Dim CodigoSubagente As String = ""
 
             ' Value throws if the quotation id is missing.
-            ObtenerAgente(bd, CodigoAgente, CodigoSubagente, CStr(PolizaNueva.idMultitarificador.Value), Agente, Subagente)
+            ObtenerAgente(bd, CodigoAgente, CodigoSubagente, PolizaNueva.idMultitarificador.Value, Agente, Subagente)
 
             PolizaNueva.agentes = Agente
             PolizaNueva.subagentes = Subagente
@@ -229,10 +229,10 @@ Partial Public Class ProcesosAvant2
             ' stored policy.
             bd.GuardarCambios()
 
-            bdGestionSeltefen.Utilidades.GenerarRegistroCorreoAvant2IncorporacionParcial(bd, PolizaNueva, CStr(Datos.DatosPoliza.quotationId))
+            bdGestionSeltefen.Utilidades.GenerarRegistroCorreoAvant2IncorporacionParcial(bd, PolizaNueva, Datos.DatosPoliza.quotationId)
 
             If SeHaAsignadoAgentePorPredeterminado Then
-                bdGestionSeltefen.Utilidades.GenerarRegistroCorreoAvant2Agente3(bd, PolizaNueva, CStr(Datos.DatosPoliza.quotationId), CodigoSubagente)
+                bdGestionSeltefen.Utilidades.GenerarRegistroCorreoAvant2Agente3(bd, PolizaNueva, Datos.DatosPoliza.quotationId, CodigoSubagente)
             End If
 
             bdGestionSeltefen.Utilidades.AñadeLogNombre("Avant2", tsl5.Enumeraciones.TipoLog.INFORMACION_BUENA, "Fin método `Servicio_Gestion_Seltefen.ProcesosAvant2.CrearPolizaParcial()`.", "", False, "", False, Nothing)

@@ -8,11 +8,10 @@ Partial Public Class ProcesosAvant2
     ''' and clear poliza.IBAN.
     ''' </summary>
     Private Shared Function ObtenerTipoPago(bd As bdGestionSeltefen.gestionseltefenEntities, poliza As bdGestionSeltefen.polizassg, Optional ByRef tipPol As tipo_poliza = Nothing) As Integer
-        Dim ret As Integer
         Dim ttp As Nullable(Of Integer)
 
         '06/08/2021
-        If tipPol Is Nothing = False Then
+        If tipPol IsNot Nothing Then
             Dim TipoPago As String = ""
 
             Dim od As n_tipo_otrodatoDato = Nothing
@@ -62,9 +61,7 @@ Partial Public Class ProcesosAvant2
         If ttp Is Nothing Then
             ttp = bd.enumeraciones.First(Function(x) x.Codigo = "TIPP.BA").idEnumeracion
         End If
-        ret = ttp
-
-        Return ret
+        Return ttp
     End Function
 
     ''' <summary>

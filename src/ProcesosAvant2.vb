@@ -272,7 +272,6 @@ Partial Public Class ProcesosAvant2
 
         exito = False
 
-        Dim quotationID As String = id
         '--- Nueva llamada con API WCF
         Dim cliente As New RSAvant2.AvantIntegration2_72Client
         cliente.Endpoint.Behaviors.Add(New tsl5.HttpUserAgentEndpointBehavior(String.Format("Servicio Gestión Seltefen {0}", Reflection.Assembly.GetExecutingAssembly.GetName.Version)))
@@ -281,7 +280,7 @@ Partial Public Class ProcesosAvant2
         req.authentication = New Authentication
         req.authentication.key = contraseña
         req.authentication.user = usuario
-        req.quotationId = quotationID
+        req.quotationId = id
         req.quotationIdSpecified = True
 
         Dim respuesta As RSAvant2.exportPoliciesDataResponse = Nothing
